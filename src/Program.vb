@@ -18,7 +18,7 @@ Class Program
     Private Const c_pickupToken As String = "[PICKUP]"
     Private Const c_secretToken As String = "[SECRET]"
 
-    Private Shared Sub Main(ByVal argsList As String())
+    Public Shared Sub Main(ByVal argsList As String())
 
 
         Dim args As New DopuArguments
