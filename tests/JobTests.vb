@@ -194,7 +194,7 @@ Public Class JobTests
     Public Sub StatKeepsOneRowPerActivityInsideThePeriod()
         Query("insert into patient_vdt_activity values ('OLD', '2025-01-01', '2025-01-31', '2025-02-01')")
         Directory.CreateDirectory(Path.Combine(Folder, "hv"))
-        File.WriteAllLines(Path.Combine(Folder, "hv", "activity.txt"), {"P1,2025-12-31", "P2,2026-01-01", "P3,2026-01-31", "P3,2026-01-15", "P4,2026-02-01"})
+        File.WriteAllLines(Path.Combine(Folder, "hv", "activity.txt"), {"P1,2025-12-31", "P2,2026-01-01", "P3,2026-01-31 18:30", "P3,2026-01-15", "P4,2026-02-01"})
         Dim result = Run("dopu.exe", BaseArgs(Ccr, CcrType).Concat({"command=stat", "to-addr=01/01/2026~01/31/2026"}).ToArray)
         Assert.Equal(0, result.Code)
         Assert.Equal({"P2|2026-01-01|2026-01-31", "P3|2026-01-01|2026-01-31", "P3|2026-01-01|2026-01-31"}, Query("select patient_id, from_dt, to_dt from patient_vdt_activity order by patient_id"))

@@ -1,7 +1,7 @@
 ' Stand-in for the HealthVault platform: a small HTTP server on 127.0.0.1 that answers the SDK
 ' replacement in stubs/HealthVault. It keeps what it is sent in its data folder (packages/,
 ' messages/, applications/, one XML file each), makes new secret codes and application ids,
-' answers the VDT report from activity.txt in that folder (lines "patient-id,yyyy-MM-dd") and
+' answers the VDT report from activity.txt in that folder (lines "patient-id,yyyy-MM-dd[ HH:mm]") and
 ' accepts any application id: sign-in is not rebuilt.
 Imports System.Net
 
