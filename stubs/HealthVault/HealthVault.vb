@@ -178,7 +178,6 @@ Namespace ApplicationProvisioning
         End Sub
 
         Friend Function ToXml(ByVal name As String) As XElement
-            If Data Is Nothing Then Return Nothing
             Return <<%= name %> content-type=<%= ContentType %>><%= Convert.ToBase64String(Data) %></>
         End Function
     End Class

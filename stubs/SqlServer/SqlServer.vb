@@ -131,15 +131,16 @@ Public Module SqlServerStandIn
         reader.ReadBytes(2 + 2 + 2)
         Dim sql As String = Nothing
         Dim values As New Dictionary(Of String, String)
-        For index As Integer = 0 To Integer.MaxValue
-            If reader.BaseStream.Position >= message.Length Then Exit For
+        Dim index As Integer = 0
+        Do While reader.BaseStream.Position < message.Length
             Dim name As String = Text.Encoding.Unicode.GetString(reader.ReadBytes(2 * reader.ReadByte()))
             reader.ReadBytes(1 + 1 + 2 + 5)
             Dim length As UShort = reader.ReadUInt16()
             Dim value As String = If(length = &HFFFF, Nothing, Text.Encoding.Unicode.GetString(reader.ReadBytes(length)))
             If index = 0 Then sql = value
             If index >= 2 Then values(name) = value
-        Next
+            index += 1
+        Loop
         Return Execute(db, sql, values)
     End Function
 
