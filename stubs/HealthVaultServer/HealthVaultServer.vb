@@ -14,14 +14,13 @@ Public Module HealthVaultServer
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 
-    Public Function Start(ByVal prefix As String, ByVal dataFolder As String) As HttpListener
+    Public Sub Start(ByVal prefix As String, ByVal dataFolder As String)
         Dim listener As New HttpListener
         listener.Prefixes.Add(prefix)
         listener.Start()
         Dim worker As New Threading.Thread(Sub() Serve(listener, dataFolder)) With {.IsBackground = True}
         worker.Start()
-        Return listener
-    End Function
+    End Sub
 
     Private Sub Serve(ByVal listener As HttpListener, ByVal dataFolder As String)
         Do

@@ -18,7 +18,7 @@ Public Module SqlServerStandIn
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 
-    Public Function Start(ByVal port As Integer, ByVal databaseFile As String, ByVal script As String) As TcpListener
+    Public Sub Start(ByVal port As Integer, ByVal databaseFile As String, ByVal script As String)
         If script IsNot Nothing Then
             Using db As SqliteConnection = Open(databaseFile), cmd As SqliteCommand = db.CreateCommand()
                 cmd.CommandText = File.ReadAllText(script)
@@ -36,8 +36,7 @@ Public Module SqlServerStandIn
                 Loop
             End Sub) With {.IsBackground = True}
         acceptor.Start()
-        Return listener
-    End Function
+    End Sub
 
     Private Function Open(ByVal databaseFile As String) As SqliteConnection
         Dim db As New SqliteConnection("Data Source=" & databaseFile)
