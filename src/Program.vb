@@ -37,11 +37,12 @@ Class Program
             Dim item As HealthRecordItem = LoadItemFromFile(args.TypeGuid, args.FilePath)
             Dim conn As Web.OfflineWebApplicationConnection = New Web.OfflineWebApplicationConnection(args.Appid, args.ServiceUrl, Guid.Empty)
             Dim secret As String = DropOff(args, conn, item)
+            ' The secret is printed as soon as the package exists, so a failed email still leaves
+            ' it on the first line of standard output; on success it is the only line.
+            Console.WriteLine(secret)
             ' The email is sent only after DropOff has returned a secret. If DropOff throws,
             ' no email goes out and nothing is printed but the error.
             MaybeSendEmail(args, conn, secret)
-            ' On success the secret is the only line written to standard output.
-            Console.WriteLine(secret)
         Catch ex As Exception
             Console.WriteLine(String.Empty)
             Console.WriteLine(ex.ToString)

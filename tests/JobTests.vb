@@ -20,9 +20,11 @@ Public Class JobTests
         Url = "http://127.0.0.1:" & FreePort() & "/"
         HealthVaultServer.HealthVaultServer.Start(Url, Path.Combine(Folder, "hv"))
         Dim dbPort As Integer = FreePort()
-        SqlServer.SqlServerStandIn.Start(dbPort, Path.Combine(Folder, "db.sqlite"), Schema)
+        ' The database takes only the password that the settings file gives.
+        Dim password As String = Guid.NewGuid.ToString
+        SqlServer.SqlServerStandIn.Start(dbPort, Path.Combine(Folder, "db.sqlite"), Schema, password)
         File.WriteAllText(Path.Combine(Folder, "privivo.exe.config"),
-            <configuration><appSettings><add key="dbserver" value=<%= "127.0.0.1," & dbPort %>/><add key="dbname" value="dopu"/></appSettings></configuration>.ToString)
+            <configuration><appSettings><add key="dbserver" value=<%= "127.0.0.1," & dbPort %>/><add key="dbname" value="dopu"/><add key="dbpassword" value=<%= password %>/></appSettings></configuration>.ToString)
         File.WriteAllText(Ccr, "<ContinuityOfCareRecord xmlns=""urn:astm-org:CCR""><Body><Problems><Problem><Description><Text>Asthma</Text></Description></Problem></Problems></Body></ContinuityOfCareRecord>")
         Query("insert into mu_setup (health_vault_email, domain, logo_path, privacy_statement, terms_of_use) values ('Code [SECRET] at [PICKUP] from [SIGNATURE] for [APPID]', 'clinic.example.org', '" & Path.Combine(Folder, "logo.gif") & "', 'private', 'terms')")
     End Sub
@@ -155,6 +157,11 @@ Public Class JobTests
         Assert.Equal({"P7|D7|TIME|Y"}, Query("select patient_id, communication_id, communication_type, success from patient_communication"))
         Dim secret As String = Path.GetFileNameWithoutExtension(Directory.GetFiles(Path.Combine(Folder, "hv", "packages")).Single)
         Assert.Equal("Code " & secret & " at http://pick.up/ from Clinic for " & AppId, Stored("messages").Single.<text>.Value)
+
+        ' Without a setup row the body is empty, and the drop-off is still logged.
+        Query("delete from mu_setup")
+        Assert.Equal(0, Run("dopu.exe", DopuArgs(Ccr)).Code)
+        Assert.Equal({"Y", "Y"}, Query("select success from patient_communication"))
     End Sub
 
     <Fact>
@@ -188,6 +195,13 @@ Public Class JobTests
         Dim certificate = Security.Cryptography.X509Certificates.X509Certificate2.CreateFromPem(File.ReadAllText(Path.Combine(Folder, "privivo.cer")))
         Assert.Equal(certificate.RawData, Convert.FromBase64String(application.<public-key>.Value))
         Assert.Equal(CcrType, application.<rule>.<type-id>.Value)
+
+        ' Without a setup row the application is still registered and its id update succeeds.
+        Query("delete from mu_setup")
+        Assert.Equal(0, Run("dopu.exe", BaseArgs(Ccr, CcrType).Append("command=child").ToArray).Code)
+        ' A registration that fails exits with 1.
+        Dim down As String() = BaseArgs(Ccr, CcrType).Append("command=child").Append("url=http://127.0.0.1:" & FreePort() & "/").ToArray
+        Assert.Equal(1, Run("dopu.exe", down).Code)
     End Sub
 
     <Fact>
@@ -197,6 +211,12 @@ Public Class JobTests
         File.WriteAllLines(Path.Combine(Folder, "hv", "activity.txt"), {"P1,2025-12-31", "P2,2026-01-01", "P3,2026-01-31 18:30", "P3,2026-01-15", "P4,2026-02-01"})
         Dim result = Run("dopu.exe", BaseArgs(Ccr, CcrType).Concat({"command=stat", "to-addr=01/01/2026~01/31/2026"}).ToArray)
         Assert.Equal(0, result.Code)
-        Assert.Equal({"P2|2026-01-01|2026-01-31", "P3|2026-01-01|2026-01-31", "P3|2026-01-01|2026-01-31"}, Query("select patient_id, from_dt, to_dt from patient_vdt_activity order by patient_id"))
+        Dim report As String() = {"P2|2026-01-01|2026-01-31", "P3|2026-01-01|2026-01-31", "P3|2026-01-01|2026-01-31"}
+        Assert.Equal(report, Query("select patient_id, from_dt, to_dt from patient_vdt_activity order by patient_id"))
+
+        ' A report call that fails exits with 1 and leaves the table as it was.
+        Dim down As String() = BaseArgs(Ccr, CcrType).Concat({"command=stat", "to-addr=02/01/2026~02/28/2026", "url=http://127.0.0.1:" & FreePort() & "/"}).ToArray
+        Assert.Equal(1, Run("dopu.exe", down).Code)
+        Assert.Equal(report, Query("select patient_id, from_dt, to_dt from patient_vdt_activity order by patient_id"))
     End Sub
 End Class

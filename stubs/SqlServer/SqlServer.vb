@@ -1,7 +1,9 @@
-' Stand-in for SQL Server: speaks as much TDS on 127.0.0.1 as Mono's SqlClient needs, accepts any
-' login, and runs each SQL batch and each sp_executesql call, with its parameters, on a SQLite
-' file through Microsoft.Data.Sqlite, with getdate() registered. Every column is answered as
-' NVARCHAR; a SQL error is answered as an ERROR token.
+' Stand-in for SQL Server: speaks as much TDS on 127.0.0.1 as Mono's SqlClient needs, accepts a
+' login with the password given at start (any login when none is given), and runs each SQL batch,
+' each sp_executesql call, with its parameters, and each transaction request on a SQLite file
+' through Microsoft.Data.Sqlite, with getdate() registered. Every column is answered as NVARCHAR;
+' a SQL error is answered as an ERROR token. A transaction left open by a client that goes away
+' is rolled back.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -11,14 +13,14 @@ Public Module SqlServerStandIn
 
     Private ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
 
-    ' Usage: SqlServer PORT DATABASE-FILE [SCRIPT.sql]
+    ' Usage: [MSSQL_SA_PASSWORD=...] SqlServer PORT DATABASE-FILE [SCRIPT.sql]
     Sub Main(ByVal args As String())
-        Start(CInt(args(0)), args(1), If(args.Length > 2, args(2), Nothing))
+        Start(CInt(args(0)), args(1), If(args.Length > 2, args(2), Nothing), Environment.GetEnvironmentVariable("MSSQL_SA_PASSWORD"))
         Console.WriteLine("SQL Server stand-in listening on 127.0.0.1," & args(0) & ", database " & args(1))
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 
-    Public Sub Start(ByVal port As Integer, ByVal databaseFile As String, ByVal script As String)
+    Public Sub Start(ByVal port As Integer, ByVal databaseFile As String, ByVal script As String, ByVal password As String)
         If script IsNot Nothing Then
             Using db As SqliteConnection = Open(databaseFile), cmd As SqliteCommand = db.CreateCommand()
                 cmd.CommandText = File.ReadAllText(script)
@@ -31,7 +33,7 @@ Public Module SqlServerStandIn
             Sub()
                 Do
                     Dim client As TcpClient = listener.AcceptTcpClient()
-                    Dim worker As New Threading.Thread(Sub() Serve(client, databaseFile)) With {.IsBackground = True}
+                    Dim worker As New Threading.Thread(Sub() Serve(client, databaseFile, password)) With {.IsBackground = True}
                     worker.Start()
                 Loop
             End Sub) With {.IsBackground = True}
@@ -39,13 +41,13 @@ Public Module SqlServerStandIn
     End Sub
 
     Private Function Open(ByVal databaseFile As String) As SqliteConnection
-        Dim db As New SqliteConnection("Data Source=" & databaseFile)
+        Dim db As New SqliteConnection("Data Source=" & databaseFile & ";Pooling=False")
         db.Open()
         db.CreateFunction("getdate", Function() Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
         Return db
     End Function
 
-    Private Sub Serve(ByVal client As TcpClient, ByVal databaseFile As String)
+    Private Sub Serve(ByVal client As TcpClient, ByVal databaseFile As String, ByVal password As String)
         Using stream As NetworkStream = client.GetStream(), db As SqliteConnection = Open(databaseFile)
             Try
                 Do
@@ -55,7 +57,13 @@ Public Module SqlServerStandIn
                         Case &H12 ' PRELOGIN: version, encryption not supported, no instance, no MARS
                             Send(stream, {0, 0, 21, 0, 6, 1, 0, 27, 0, 1, 2, 0, 28, 0, 1, 4, 0, 29, 0, 1, &HFF,
                                           16, 0, 0, 0, 0, 0, 2, 0, 0})
-                        Case &H10 ' LOGIN7: any login is accepted
+                        Case &H10 ' LOGIN7
+                            If password IsNot Nothing AndAlso LoginPassword(message) <> password Then
+                                Dim output As New MemoryStream
+                                ErrorToken(New BinaryWriter(output), 18456, "Login failed.")
+                                Send(stream, output.ToArray)
+                                Exit Do
+                            End If
                             Send(stream, LoginAck())
                         Case &H1 ' SQL batch
                             Dim reader As New BinaryReader(New MemoryStream(message))
@@ -63,6 +71,8 @@ Public Module SqlServerStandIn
                             Send(stream, Execute(db, Text.Encoding.Unicode.GetString(reader.ReadBytes(message.Length)), New Dictionary(Of String, String)))
                         Case &H3 ' RPC: sp_executesql
                             Send(stream, ExecuteRpc(db, message))
+                        Case &HE ' Transaction manager request
+                            Send(stream, Transaction(db, message))
                     End Select
                 Loop
             Catch ex As EndOfStreamException
@@ -97,6 +107,35 @@ Public Module SqlServerStandIn
             If last Then Exit Do
         Loop
     End Sub
+
+    ' The password's bytes come with their nibbles swapped and XORed with A5.
+    Private Function LoginPassword(ByVal message As Byte()) As String
+        Dim offset As Integer = BitConverter.ToUInt16(message, 44), length As Integer = 2 * BitConverter.ToUInt16(message, 46)
+        Dim plain(length - 1) As Byte
+        For i As Integer = 0 To length - 1
+            Dim b As Integer = message(offset + i) Xor &HA5
+            plain(i) = CByte(((b << 4) Or (b >> 4)) And &HFF)
+        Next
+        Return Text.Encoding.Unicode.GetString(plain)
+    End Function
+
+    ' Begins (5), commits (7) or rolls back (8) the session's transaction; its descriptor is always 1.
+    Private Function Transaction(ByVal db As SqliteConnection, ByVal message As Byte()) As Byte()
+        Dim request As UShort = BitConverter.ToUInt16(message, BitConverter.ToInt32(message, 0))
+        Using cmd As SqliteCommand = db.CreateCommand()
+            cmd.CommandText = If(request = 5, "BEGIN", If(request = 7, "COMMIT", "ROLLBACK"))
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim output As New MemoryStream, w As New BinaryWriter(output)
+        w.Write(CByte(&HE3)) : w.Write(CUShort(1 + 1 + 8 + 1)) : w.Write(CByte(If(request = 5, 8, If(request = 7, 9, 10))))
+        If request = 5 Then
+            w.Write(CByte(8)) : w.Write(1L) : w.Write(CByte(0))
+        Else
+            w.Write(CByte(0)) : w.Write(CByte(8)) : w.Write(1L)
+        End If
+        Done(w, 0, 0)
+        Return output.ToArray
+    End Function
 
     Private Function LoginAck() As Byte()
         Dim output As New MemoryStream, w As New BinaryWriter(output)
@@ -180,12 +219,16 @@ Public Module SqlServerStandIn
             End Using
         Catch ex As SqliteException
             output.SetLength(0)
-            w.Write(CByte(&HAA)) : w.Write(CUShort(14 + 2 * ex.Message.Length))
-            w.Write(50000) : w.Write({1, 16}) : w.Write(CUShort(ex.Message.Length)) : w.Write(Text.Encoding.Unicode.GetBytes(ex.Message))
-            w.Write({0, 0}) : w.Write(0)
-            Done(w, 2, 0)
+            ErrorToken(w, 50000, ex.Message)
         End Try
         Return output.ToArray
     End Function
+
+    Private Sub ErrorToken(ByVal w As BinaryWriter, ByVal number As Integer, ByVal message As String)
+        w.Write(CByte(&HAA)) : w.Write(CUShort(14 + 2 * message.Length))
+        w.Write(number) : w.Write({1, 16}) : w.Write(CUShort(message.Length)) : w.Write(Text.Encoding.Unicode.GetBytes(message))
+        w.Write({0, 0}) : w.Write(0)
+        Done(w, 2, 0)
+    End Sub
 
 End Module

@@ -203,9 +203,9 @@ Module Module1
             cmd.Connection = gDBConnection1
             cmd.CommandType = CommandType.Text
             DataRdr = cmd.ExecuteReader()
-            DataRdr.Read()
 
-            If (Not DataRdr.IsDBNull(0)) Then
+            ' With no MU_Setup row Read returns False, the body stays empty and the reader is closed.
+            If (DataRdr.Read() AndAlso Not DataRdr.IsDBNull(0)) Then
                 bodyStr = DataRdr("health_vault_email").ToString()
             End If
 
@@ -326,6 +326,10 @@ Module Module1
             Console.WriteLine(ex.ToString)
             Console.WriteLine(String.Empty)
         Finally
+            ' A read that threw leaves the reader open on the shared connection; the id update needs it closed.
+            If (DataRdr IsNot Nothing) Then
+                DataRdr.Close()
+            End If
 
             Dim types As New List(Of AuthorizationSetDefinition)
             types.Add(New TypeIdSetDefinition(ItemTypes.CCR.TypeId))
@@ -351,7 +355,8 @@ Module Module1
 
     ''' <summary>
     ''' Registers the child application and writes its id to health_vault_id. The update has no
-    ''' WHERE clause, so every mu_setup row gets the id. Errors print only in debug mode.
+    ''' WHERE clause, so every mu_setup row gets the id. Errors print only in debug mode and exit
+    ''' with 1.
     ''' </summary>
     Private Sub CreateChildAppId(ByVal args As DopuArguments)
         Dim cmd As New SqlClient.SqlCommand
@@ -383,6 +388,7 @@ Module Module1
                 Console.WriteLine(ex.ToString)
                 Console.WriteLine(String.Empty)
             End If
+            Environment.Exit(1)
         End Try
 
     End Sub
@@ -441,11 +447,13 @@ Module Module1
             End Try
 
             If (dbServer IsNot Nothing) Then
-                db_connect_str = "Server=" + dbServer.Value + ";Database=privivo;UID=sa;Password=YOUR_DB_PASSWORD"
+                ' The sa password comes from the dbpassword entry. Without it the outer Catch returns False.
+                Dim dbPassword As String = xmlDoc.SelectSingleNode("configuration/appSettings/add[@key = 'dbpassword']").Attributes("value").Value
+                db_connect_str = "Server=" + dbServer.Value + ";Database=privivo;UID=sa;Password=" + dbPassword
                 ' The default database name is replaced only when dbname is present and not blank.
                 If (dbName IsNot Nothing) Then
                     If (dbName.Value <> "") Then
-                        db_connect_str = "Server=" + dbServer.Value & ";Database=" & dbName.Value & ";UID=sa;Password=YOUR_DB_PASSWORD"
+                        db_connect_str = "Server=" + dbServer.Value & ";Database=" & dbName.Value & ";UID=sa;Password=" & dbPassword
                     End If
                 End If
 
@@ -503,8 +511,8 @@ Module Module1
     End Sub
 
     ''' <summary>
-    ''' Replaces the contents of patient_vdt_activity with the portal activity for the period. The
-    ''' delete runs before the service call, so a failed report call leaves the table empty.
+    ''' Replaces the contents of patient_vdt_activity with the portal activity for the period. A
+    ''' failed report call or insert leaves the table as it was and exits with 1.
     ''' </summary>
     Private Sub GetHealthVaultStatistic(ByVal args As DopuArguments, ByVal fromDt As Date, ByVal toDt As Date)
         Console.WriteLine("enter function")
@@ -531,6 +539,9 @@ Module Module1
             cmd.CommandText = Sql
             cmd.Connection = gDBConnection1
             cmd.CommandType = CommandType.Text
+            ' The delete and the inserts are one transaction. On a failure the process exits without
+            ' committing, and the server rolls it back.
+            cmd.Transaction = gDBConnection1.BeginTransaction()
             retVal = cmd.ExecuteNonQuery()
 
 
@@ -556,10 +567,12 @@ Module Module1
                 cmd.Parameters.AddWithValue("@to_dt", toDt.ToString("u").Substring(0, 10))
                 retVal = cmd.ExecuteNonQuery()
             Next
+            cmd.Transaction.Commit()
             gDBConnection1.Close()
 
         Catch ex As Exception
             Console.WriteLine(ex.ToString)
+            Environment.Exit(1)
         End Try
         Console.WriteLine("endfunction")
     End Sub
