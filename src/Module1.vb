@@ -199,7 +199,7 @@ Module Module1
 
             Sql = "select health_vault_email from MU_Setup"
             cmd.CommandTimeout = 90
-            cmd.CommandText() = Sql
+            cmd.CommandText = Sql
             cmd.Connection = gDBConnection1
             cmd.CommandType = CommandType.Text
             DataRdr = cmd.ExecuteReader()
@@ -282,7 +282,7 @@ Module Module1
         Try
             Sql = "select domain, logo_path, privacy_statement, terms_of_use from MU_Setup"
             cmd.CommandTimeout = 90
-            cmd.CommandText() = Sql
+            cmd.CommandText = Sql
             cmd.Connection = gDBConnection1
             cmd.CommandType = CommandType.Text
             DataRdr = cmd.ExecuteReader()
