@@ -339,8 +339,6 @@ Module Module1
 
         End Try
 
-        result = New Guid
-
         result = Provisioner.AddApplication(conn, info) ' add the application to HealthVault
 
         Return result
