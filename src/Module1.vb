@@ -359,7 +359,6 @@ Module Module1
     Private Sub CreateChildAppId(ByVal args As DopuArguments)
         Dim cmd As New SqlClient.SqlCommand
         Dim Sql As String
-        Dim retVal As Integer
         Dim result As Guid
 
         Try
@@ -375,7 +374,7 @@ Module Module1
             cmd.Connection = gDBConnection1
             cmd.CommandType = CommandType.Text
             cmd.Parameters.AddWithValue("@health_vault_id", result.ToString())
-            retVal = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
 
             cmd.Parameters.Clear()
             gDBConnection1.Close()
@@ -482,7 +481,6 @@ Module Module1
     Private Sub UpdateDroff(ByVal args As DopuArguments, ByVal flag As Boolean)
         Dim cmd As New SqlClient.SqlCommand
         Dim Sql As String
-        Dim retVal As Integer
 
 
         Sql = "insert into patient_communication" & _
@@ -500,7 +498,7 @@ Module Module1
         cmd.CommandType = CommandType.Text
         cmd.Parameters.AddWithValue("@patient_id", args.patientId)
         cmd.Parameters.AddWithValue("@communication_id", args.dropOffId)
-        retVal = cmd.ExecuteNonQuery()
+        cmd.ExecuteNonQuery()
 
         cmd.Parameters.Clear()
         gDBConnection1.Close()
@@ -530,7 +528,6 @@ Module Module1
         Try
             Dim cmd As New SqlClient.SqlCommand
             Dim Sql As String
-            Dim retVal As Integer
             Sql = "delete from patient_vdt_activity"
 
             cmd.CommandTimeout = 90
@@ -540,7 +537,7 @@ Module Module1
             ' The delete and the inserts are one transaction. On a failure the process exits without
             ' committing, and the server rolls it back.
             cmd.Transaction = gDBConnection1.BeginTransaction()
-            retVal = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
 
 
             ' The end date is widened to its last second, so the end day is included in full. An
@@ -563,7 +560,7 @@ Module Module1
                 cmd.Parameters.AddWithValue("@patient_id", activity.PatientId)
                 cmd.Parameters.AddWithValue("@from_dt", fromDt.ToString("u").Substring(0, 10))
                 cmd.Parameters.AddWithValue("@to_dt", toDt.ToString("u").Substring(0, 10))
-                retVal = cmd.ExecuteNonQuery()
+                cmd.ExecuteNonQuery()
             Next
             cmd.Transaction.Commit()
             gDBConnection1.Close()
