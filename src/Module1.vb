@@ -547,9 +547,6 @@ Module Module1
             ' retrieve PatientActivity 
             Dim listOfActions As IEnumerable(Of PatientActivity) = conn.GetMeaningfulUseVDTReport(reportDateRange)
 
-            Dim sb As New System.Text.StringBuilder
-            sb.AppendLine(String.Join(",", {"Report Start = " + fromDt.ToString("u").Substring(0, 10), "Report End = " + toDt.ToString("u").Substring(0, 10)}))
-            sb.AppendLine(String.Join(",", {"Source", "PatientID", "Organization"}))
             For Each activity As PatientActivity In listOfActions
                 ' Each activity becomes its own row, so a patient with several activities gets
                 ' several rows. The dates are stored as yyyy-MM-dd strings.
