@@ -181,8 +181,7 @@ Module Module1
         Dim items As New List(Of HealthRecordItem)
         items.Add(item)
 
-        Dim secret As String = Package.ConnectPackage.Create(conn, args.AppFriendlyName, args.Question, args.Answer, System.Guid.NewGuid.ToString, items)
-        Return secret
+        Return Package.ConnectPackage.Create(conn, args.AppFriendlyName, args.Question, args.Answer, System.Guid.NewGuid.ToString, items)
     End Function
 
     ''' <summary>
@@ -270,7 +269,6 @@ Module Module1
         Dim DataRdr As SqlClient.SqlDataReader
         Dim cert_logo As String = String.Empty
         Dim domain As String = String.Empty
-        Dim result As Guid
         Dim conn As Web.OfflineWebApplicationConnection
         Dim privacy_statement As String = String.Empty
         Dim terms_of_use As String = String.Empty
@@ -339,9 +337,7 @@ Module Module1
 
         End Try
 
-        result = Provisioner.AddApplication(conn, info) ' add the application to HealthVault
-
-        Return result
+        Return Provisioner.AddApplication(conn, info) ' add the application to HealthVault
 
     End Function
 

@@ -79,8 +79,7 @@ Class Program
 
         ' A new GUID is used as the external identifier, so two drop-offs of the same file get
         ' different identifiers.
-        Dim secret As String = Package.ConnectPackage.Create(conn, args.AppFriendlyName, args.Question, args.Answer, System.Guid.NewGuid.ToString, items)
-        Return secret
+        Return Package.ConnectPackage.Create(conn, args.AppFriendlyName, args.Question, args.Answer, System.Guid.NewGuid.ToString, items)
     End Function
 
     Private Shared Sub MaybeSendEmail(ByVal args As DopuArguments, ByVal conn As Web.OfflineWebApplicationConnection, ByVal secretCode As String)
